@@ -1,0 +1,20 @@
+-- Esquema de la base central (bd\commander.accdb, o la base del servidor SQL)
+CREATE TABLE usuarios (id INTEGER DEFAULT 0, usuario TEXT, pass TEXT, nivel INTEGER DEFAULT 0, nombres TEXT, apellido TEXT, sector INTEGER DEFAULT 0, habilitado INTEGER DEFAULT 0);
+CREATE TABLE sectores (id INTEGER DEFAULT 0, Sector TEXT, habilitado INTEGER DEFAULT 0);
+CREATE TABLE niveles (id INTEGER DEFAULT 0, nombre TEXT, tipousuario INTEGER DEFAULT 0, habilitado INTEGER DEFAULT 0);
+CREATE TABLE permisos (id INTEGER DEFAULT 0, idnivel INTEGER DEFAULT 0, tipo_permiso INTEGER DEFAULT 0);
+CREATE TABLE Paginas (ID INTEGER DEFAULT 0, Nombre TEXT, Web TEXT);
+CREATE TABLE Descargas (ID INTEGER DEFAULT 0, Web INTEGER DEFAULT 0, Nombre TEXT, FolioDescarga TEXT);
+CREATE TABLE PathsSistemas (ID INTEGER DEFAULT 0, TipoSistema INTEGER DEFAULT 0, Path TEXT, Ejecutable TEXT, Ini TEXT);
+CREATE TABLE TiposSistema (ID INTEGER DEFAULT 0, Nombre TEXT, IniSistema INTEGER DEFAULT 0);
+CREATE TABLE ODBC (ID INTEGER DEFAULT 0, Nombre TEXT, Base TEXT, IPDns TEXT, Puerto INTEGER DEFAULT 0, Usuario TEXT, Ping INTEGER DEFAULT 0, Habilitado INTEGER DEFAULT 0);
+CREATE TABLE Sistemas (ID INTEGER DEFAULT 0, Nombre TEXT, EmpresaPath TEXT, ColorBoton TEXT, ODBC1 INTEGER DEFAULT 0, ODBC2 INTEGER DEFAULT 0, TipoSistema INTEGER DEFAULT 0, WebDescarga INTEGER DEFAULT 0, PathSistema TEXT, Habilitado INTEGER DEFAULT 0, OrdenSistema INTEGER DEFAULT 0);
+CREATE TABLE Agencias (ID INTEGER DEFAULT 0, Nombre TEXT, CodPrincipal TEXT, CodEnco TEXT, CodPlu TEXT);
+CREATE TABLE AgenciasDatos (ID INTEGER DEFAULT 0, Telefono TEXT, Celular TEXT, Encargado TEXT, Direccion TEXT, Localidad TEXT, CP TEXT, Provincia TEXT, Correo TEXT);
+CREATE TABLE AgenciasSistemas (ID INTEGER DEFAULT 0, Agencia INTEGER DEFAULT 0, Sistema INTEGER DEFAULT 0, CodAgencia TEXT, CodEmpresa TEXT, CodDefecto TEXT);
+CREATE TABLE AgenciasEquipos (ID INTEGER DEFAULT 0, Agencia INTEGER DEFAULT 0, Nombre TEXT, Ubicacion TEXT);
+CREATE TABLE AgenciasEquiposSistemas (ID INTEGER DEFAULT 0, Agencia INTEGER DEFAULT 0, Equipo INTEGER DEFAULT 0, Sistema INTEGER DEFAULT 0, CodAgencia TEXT, CodEmpresa TEXT, CodDefecto TEXT, NroCarpeta INTEGER DEFAULT 0);
+CREATE TABLE Impresoras (Sistema INTEGER DEFAULT 0, Empresa TEXT, Tipo TEXT);
+CREATE TABLE RelacionesComm (IdNew INTEGER DEFAULT 0, NombreNew TEXT, idOld INTEGER DEFAULT 0, NombreOld TEXT);
+CREATE TABLE CommanderVersion (ID INTEGER DEFAULT 0, MinVersion TEXT, CurrVersion TEXT, CurrInstVersion TEXT, WebCommanderPath TEXT, WebInstallerPath TEXT);
+INSERT INTO CommanderVersion (ID) VALUES (0);
