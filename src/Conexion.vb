@@ -1054,7 +1054,7 @@ ConnError:     'Error handler
     Public Function AgregarDatosAgencia(ByVal ID As Integer, ByVal Datos As AgenStructures.DatosAgencia, ByVal nueva As Boolean) As Boolean
         If nueva Then
             Dim ID2 As Integer 'ID para insertar en la base
-            ID2 = NuevoID("AgenciasDatos")
+            ID2 = ID
 
             strsql = "Insert into AgenciasDatos (ID, Telefono, Celular, Encargado, Direccion, Localidad, CP, Provincia, Correo) Values (" & ID2 & ", '" & TextoSql(Datos.Telefono) & "', '" & TextoSql(Datos.Celular) & "', '" & TextoSql(Datos.Encargado) & "', '" & TextoSql(Datos.Direccion) & "', '" & TextoSql(Datos.Localidad) & "', '" & TextoSql(Datos.CP) & "', '" & TextoSql(Datos.Provincia) & "', '" & TextoSql(Datos.Correo) & "');"
 

@@ -1,0 +1,22 @@
+'Todas las pruebas usan los mismos archivos de base en la carpeta del programa
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public MustInherit Class ConBasesNuevas
+
+    'Cada prueba empieza con las bases recien creadas de los esquemas por la compilacion
+    Protected Sub New()
+        For Each archivo As String In {"bd/commander.accdb", "configs/pcdata.data"}
+            Dim destino As String = Path.Combine(Application.StartupPath, archivo)
+            Directory.CreateDirectory(Path.GetDirectoryName(destino))
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, archivo), destino, True)
+        Next
+        If File.Exists(ArchivoLog) Then File.Delete(ArchivoLog)
+    End Sub
+
+    Protected ReadOnly Property ArchivoLog As String
+        Get
+            Return Path.Combine(Application.StartupPath, "logs", "commander.log")
+        End Get
+    End Property
+
+End Class
