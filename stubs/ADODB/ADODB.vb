@@ -39,7 +39,7 @@ Public Class Connection
         Select Case partes("provider").ToLower()
             Case "microsoft.ace.oledb.12.0"
                 Dim archivo As String = partes("data source").Replace("\", "/")
-                If Not File.Exists(archivo) Then Throw New FileNotFoundException("No se encuentra el archivo de base de datos " & archivo)
+                If Not File.Exists(archivo) Then Throw New FileNotFoundException("No se encuentra el archivo de base de datos")
                 Return New SqliteConnection("Data Source=" & archivo & ";Version=3")
             Case "msoledbsql"
                 Dim servidor As String() = partes("data source").Split(","c)
