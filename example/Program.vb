@@ -1,5 +1,6 @@
 ' Hace la parte del programa anfitrion: une ConexionLocal y Conexion como lo hacen sus formularios.
-' Uso: Example usuario clave
+' Uso: Example usuario clave [servidor puerto base usuarioBD claveBD]
+' Con los datos del servidor SQL, los prueba y los guarda como lo hace la pantalla de configuracion.
 Module Program
 
     Sub Main(ByVal args As String())
@@ -8,6 +9,11 @@ Module Program
         local.SetLoggingPath()
         conexion.SetLoggingPath()
 
+        If args.Length >= 7 Then
+            conexion.SetConexionBD = New ConexStructure.ConexionBaseDatos With {.tipoConexion = ConexStructure.TiposConexion.SqlExpress,
+                .IP = args(2), .Puerto = args(3), .NombreBase = args(4), .Usuario = args(5), .Pass = args(6)}
+            If conexion.TestConexion(conexion.LeerDatosConexion) Then local.GuardarConexionBaseDatos(conexion.LeerDatosConexion)
+        End If
         conexion.SetConexionBD = local.CargarConexionBaseDatos()
         If conexion.Conectar() Then
             Console.WriteLine(conexion.GetTipoConexionString)
@@ -50,7 +56,7 @@ Module Program
                                 conexion.CargarPaginasDescarga(), conexion.CargarPaths(), conexion.CargarTiposSistema())
 
         Dim copia As AgenStructures.Agencia = local.CargarAgencia()
-        Console.WriteLine("Agencia local: " & copia.id & " " & copia.Nombre)
+        Console.WriteLine("Agencia local: " & copia.id & " " & copia.Nombre & ", equipo " & local.CargarEquipoAgencia(copia).Nombre)
     End Sub
 
 End Module
