@@ -590,7 +590,7 @@ err:
             Return 500
         End If
         Try
-            Dim sqlcomando As String = "insert into PathsSistemas (ID, TipoSistema, Path, Ejecutable, ini) Values (" & Path.ID & ", " & Path.Tipo & ",'" & SqlTexto(Path.Nombre) & "', '" & SqlTexto(Path.ArchivoExe) & "', '" & SqlTexto(Path.ArchivoIni) & "');"
+            Dim sqlcomando As String = "insert into PathsSistemas (ID, Path, Ejecutable, ini) Values (" & Path.ID & ",'" & SqlTexto(Path.Nombre) & "', '" & SqlTexto(Path.ArchivoExe) & "', '" & SqlTexto(Path.ArchivoIni) & "');"
 
             objrs.Open(sqlcomando, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Catch ex As Exception

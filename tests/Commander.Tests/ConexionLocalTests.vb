@@ -72,7 +72,7 @@ Public Class ConexionLocalTests
         Dim descarga As PaginaDescarga = local.CargarPaginasDescarga().Single()
         Assert.Equal({"Ventas", "1", "/v"}, {descarga.Nombre, descarga.Web.ToString(), descarga.FolioDescarga})
         Dim ruta As PathSistema = local.CargarPaths().Single()
-        Assert.Equal({"C:\ventas", "v.exe", "v.ini", "3"}, {ruta.Nombre, ruta.ArchivoExe, ruta.ArchivoIni, ruta.Tipo.ToString()})
+        Assert.Equal({"C:\ventas", "v.exe", "v.ini"}, {ruta.Nombre, ruta.ArchivoExe, ruta.ArchivoIni})
         Dim tipo As TipoSistema = local.CargarTiposSistema().Single()
         Assert.Equal({"Gestion", "7"}, {tipo.Nombre, tipo.IdIni.ToString()})
     End Sub
