@@ -30,7 +30,8 @@ Module Program
             Case Else : Console.WriteLine("Login: " & usuario.Nombre & " " & usuario.Apellido & " (id " & usuario.id & ")")
         End Select
 
-        For Each sistema As AgenStructures.Sistema In conexion.CargarSistemas()
+        Dim sistemas As List(Of AgenStructures.Sistema) = conexion.CargarSistemas()
+        For Each sistema As AgenStructures.Sistema In sistemas
             Console.WriteLine("Sistema " & sistema.ID & ": " & sistema.Nombre)
         Next
 
@@ -52,7 +53,7 @@ Module Program
         End If
 
         AddHandler local.CantObjetoGuardado, Sub(objeto) Console.WriteLine(objeto)
-        local.Recargar_a_Tablas(agencia, conexion.CargarODBCs(), conexion.CargarSistemas(), conexion.CargarPaginasWeb(),
+        local.Recargar_a_Tablas(agencia, conexion.CargarODBCs(), sistemas, conexion.CargarPaginasWeb(),
                                 conexion.CargarPaginasDescarga(), conexion.CargarPaths(), conexion.CargarTiposSistema())
 
         Dim copia As AgenStructures.Agencia = local.CargarAgencia()
