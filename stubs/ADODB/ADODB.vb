@@ -1,8 +1,8 @@
 ' Stand-in for the ADO library (ADODB), which needs COM and is not on these machines.
 ' Only the members that Conexion and ConexionLocal call. The Access provider
 ' (Microsoft.ACE.OLEDB.12.0) is handed on to SQLite through Mono.Data.Sqlite and the SQL Server
-' provider (MSOLEDBSQL) to PostgreSQL through Npgsql. No database connection is held open between
-' statements: each Open of a Recordset opens, runs and closes its own.
+' provider (MSOLEDBSQL) to PostgreSQL through Npgsql. As in ADO, an opened Connection holds its
+' database connection until Close, and each Open of a Recordset runs on it.
 Imports System.Data.Common
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -20,17 +20,33 @@ End Enum
 Public Class Connection
 
     Public Property ConnectionString As String
+    Friend Abierta As DbConnection
 
     ''' <summary>
-    ''' Prueba la conexion: falla si el archivo no existe o el servidor la rechaza
+    ''' Abre la conexion: falla si el archivo no existe o el servidor la rechaza
     ''' </summary>
     Public Sub Open()
-        Using conexion As DbConnection = CrearConexion()
-            conexion.Open()
-        End Using
+        Dim conexion As DbConnection = CrearConexion()
+        conexion.Open()
+        Abierta = conexion
     End Sub
 
-    Friend Function CrearConexion() As DbConnection
+    Public Sub Close()
+        If Abierta Is Nothing Then Throw New InvalidOperationException("La conexion esta cerrada")
+        Abierta.Dispose()
+        Abierta = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' 0 cerrada, 1 abierta (adStateClosed, adStateOpen)
+    ''' </summary>
+    Public ReadOnly Property State As Integer
+        Get
+            Return If(Abierta Is Nothing, 0, 1)
+        End Get
+    End Property
+
+    Private Function CrearConexion() As DbConnection
         Dim partes As New Dictionary(Of String, String)
         For Each parte As String In ConnectionString.Split(";"c)
             Dim i As Integer = parte.IndexOf("="c)
@@ -77,25 +93,23 @@ Public Class Recordset
     Public Sub Open(ByVal Source As String, ByVal ActiveConnection As Connection, Optional ByVal CursorType As CursorTypeEnum = CursorTypeEnum.adOpenDynamic, Optional ByVal LockType As LockTypeEnum = LockTypeEnum.adLockOptimistic)
         Dim sql As String = Regex.Replace(Source.Trim().TrimEnd(";"c), "^select\s+top\s+(\d+)\s+(.*)$", "Select $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         filas = Nothing
-        Using conexion As DbConnection = ActiveConnection.CrearConexion()
-            conexion.Open()
-            Using comando As DbCommand = conexion.CreateCommand()
-                comando.CommandText = sql
-                If Not sql.StartsWith("select", StringComparison.OrdinalIgnoreCase) Then
-                    comando.ExecuteNonQuery()
-                    Return
-                End If
-                Dim leidas As New List(Of Object())
-                Using lector As DbDataReader = comando.ExecuteReader()
-                    While lector.Read()
-                        Dim fila(lector.FieldCount - 1) As Object
-                        lector.GetValues(fila)
-                        leidas.Add(fila)
-                    End While
-                End Using
-                filas = leidas
-                posicion = 0
+        If ActiveConnection Is Nothing OrElse ActiveConnection.Abierta Is Nothing Then Throw New InvalidOperationException("La conexion esta cerrada")
+        Using comando As DbCommand = ActiveConnection.Abierta.CreateCommand()
+            comando.CommandText = sql
+            If Not sql.StartsWith("select", StringComparison.OrdinalIgnoreCase) Then
+                comando.ExecuteNonQuery()
+                Return
+            End If
+            Dim leidas As New List(Of Object())
+            Using lector As DbDataReader = comando.ExecuteReader()
+                While lector.Read()
+                    Dim fila(lector.FieldCount - 1) As Object
+                    lector.GetValues(fila)
+                    leidas.Add(fila)
+                End While
             End Using
+            filas = leidas
+            posicion = 0
         End Using
     End Sub
 
