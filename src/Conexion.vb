@@ -168,6 +168,7 @@ Public Class Conexion
 
     End Sub
     Public Function Conectar()
+        If Not ConexionAdo Is Nothing AndAlso ConexionAdo.State = 1 Then ConexionAdo.Close()
         If DataConexionSQL.tipoConexion = ConexStructure.TiposConexion.Acces Then
             If _ErrorForzado = True Then GoTo ConnError
 
@@ -290,6 +291,7 @@ Salir:
     End Function
 
     Public Function ConectarTest(conex As ConexStructure.ConexionBaseDatos)
+        If Not ConexionAdo Is Nothing AndAlso ConexionAdo.State = 1 Then ConexionAdo.Close()
         If conex.tipoConexion = ConexStructure.TiposConexion.Acces Then
             If _ErrorForzado = True Then GoTo ConnError
 
@@ -411,11 +413,11 @@ ConnError:     'Error handler
 
         Dim Temp As Long
         Dim Temp2 As Long
-        Temp = Environment.TickCount
+        Temp = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
         Temp2 = Temp + (segundos * 1000)
 
         Do While Temp2 > Temp
-            Temp = Environment.TickCount
+            Temp = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
             Application.DoEvents()
 
         Loop
@@ -495,7 +497,11 @@ ConnError:     'Error handler
         Dim ListADO As New List(Of AdminStructures.Sector)
         Dim stsql As String
         If Not Conectar() Then
-            objrs.Close()
+            Try
+                objrs.Close()
+            Catch ex As Exception
+
+            End Try
             Return ListADO
         End If
         stsql = "Select id, Sector, habilitado from sectores order by sector desc"
@@ -521,6 +527,7 @@ ConnError:     'Error handler
             Catch ex As Exception
 
             End Try
+            Return False
         End If
         Dim comando As String = "Delete from permisos where idnivel = " & id
         objrs.Open(comando, ConexionAdo)
@@ -541,6 +548,7 @@ ConnError:     'Error handler
 
 
         Dim strs As String = ""
+        Dim guardado As Boolean = True
         Dim idP As Integer = NuevoID("permisos")
         For Each permiso In Nivel.permisos
             Try
@@ -554,7 +562,7 @@ ConnError:     'Error handler
                 controlTc(2)
 
             Catch ex As Exception
-
+                guardado = False
 
             End Try
         Next
@@ -572,7 +580,7 @@ ConnError:     'Error handler
             objrs.Open(strs, ConexionAdo)
 
         End If
-        Return True
+        Return guardado
 
     End Function
 
@@ -1013,6 +1021,7 @@ ConnError:     'Error handler
             colocar.Habilitado = Int((objrs.Fields(9).Value()).ToString)
             On Error Resume Next
             colocar.Orden_Carga = Int((objrs.Fields(10).Value()).ToString)
+            On Error GoTo 0
 
             lista.Add(colocar)
             objrs.MoveNext()
@@ -1077,6 +1086,7 @@ ConnError:     'Error handler
     End Function
 
     Public Sub GuardarImpresoras(Impresoras As List(Of AgenStructures.ConfigImpresora))
+        If Impresoras.Count = 0 Then Exit Sub
         If Not Conectar() Then Exit Sub
         Dim colocar As AgenStructures.ConfigImpresora = Impresoras(0)
         Dim ID As Integer = colocar.IDConfig
@@ -1151,17 +1161,16 @@ ConnError:     'Error handler
             strsql = "Select Telefono, Celular, Encargado from AgenciasDatos where ID = " & item.id
             objrs.Open(strsql, ConexionAdo)
 
+            If cuenta > enviar Then
+                cuenta = 0
+                Dim temp As Double
+                temp = cuenta2 * divi
+                RaiseEvent SetProgreso(temp.ToString("00") & "%", 2)
+            End If
+            cuenta += 1
+            cuenta2 += 1
 
             If objrs.EOF Then
-                If cuenta > enviar Then
-                    cuenta = 0
-                    Dim temp As Double
-                    temp = cuenta2 * divi
-                    RaiseEvent SetProgreso(temp.ToString("00") & "%", 2)
-                End If
-                cuenta += 1
-                cuenta2 += 1
-
                 item.Datos.Celular = ""
                 item.Datos.Encargado = ""
                 item.Datos.Telefono = ""

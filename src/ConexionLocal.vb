@@ -140,8 +140,10 @@ err:
         End If
 
 
-        ' Every call builds a new recordset and connection, and all methods share these two
-        ' fields. A caller cannot keep a recordset open across another call on this class.
+        ' Every call closes the previous connection and builds a new recordset and connection, and
+        ' all methods share these two fields. A caller cannot keep a recordset open across another
+        ' call on this class.
+        If Not Conexion Is Nothing AndAlso Conexion.State = 1 Then Conexion.Close()
         objrs = New ADODB.Recordset
         Conexion = New ADODB.Connection
         Conexion.ConnectionString = ConexionString
@@ -207,15 +209,15 @@ err:
     End Function
 
     ''' <summary>
-    ''' Waits about 1500 ms by polling TickCount and pumping window messages with DoEvents. Other UI
+    ''' Waits about 1500 ms by polling the clock and pumping window messages with DoEvents. Other UI
     ''' events, including ones that call back into this class, can run during the wait. Always
     ''' returns True.
     ''' </summary>
     Public Function controlTc() As Boolean
-        Dim t0 As Long = Environment.TickCount
+        Dim t0 As Long = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
         Dim t1 As Long = t0 + 1500
         While t1 > t0
-            t0 = Environment.TickCount
+            t0 = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
             Application.DoEvents()
         End While
         Return True
@@ -866,8 +868,9 @@ err:
             objrs.Open(sqlcomando, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
             ' When there is no AgenciaDatos row, the agency is returned without Datos. Its
-            ' sistemas lists are still uninitialized and the recordset is left open.
+            ' sistemas lists are still uninitialized.
             If objrs.EOF Then
+                objrs.Close()
                 Return agencia
             End If
 
@@ -1307,11 +1310,22 @@ err:
 
         ' Each save step only inserts, so the old rows must be deleted first or the same IDs would
         ' be written twice. None of the Agregar results are checked. An exception in a later step
-        ' leaves the tables wiped and only partly refilled.
+        ' leaves the tables wiped and only partly refilled. The printers do not come with the
+        ' central data: those of the systems being saved and the default printer are read before
+        ' the wipe and written back after it.
+        Dim impresoras As New List(Of AgenStructures.ConfigImpresora)
+        For Each itemSistema In sistemas
+            impresoras.AddRange(CargarImpresoras(itemSistema.ID))
+        Next
+        Dim impresora As String = CargarImpresora()
         BorrarTablas()
+        GuardarImpresoras(impresoras)
+        If impresora <> "" Then
+            GuardarImpresora(impresora)
+        End If
 
         ' The wipe has already run at this point. An agency with id -1 therefore leaves every
-        ' table empty and saves nothing.
+        ' table but the printers empty and saves nothing else.
         If Agencia.id = -1 Then
             Exit Sub
         End If
@@ -1416,11 +1430,16 @@ Err:
 
     Public Sub GuardarImpresoras(ByVal Impresoras As List(Of AgenStructures.ConfigImpresora))
 
+        ' An empty list saves nothing, since Item(0) would throw on it.
+        If Impresoras.Count = 0 Then
+            Exit Sub
+        End If
+
         If Not conectar() Then
             Exit Sub
         End If
 
-        ' The list must hold at least one item, since Item(0) throws on an empty list. Only rows
+        ' Only rows
         ' whose Sistema equals the first item's IDConfig are deleted, and then every item is
         ' inserted. Items with another IDConfig therefore add to whatever rows already exist for
         ' that system.

@@ -13,6 +13,17 @@ Public MustInherit Class ConBasesNuevas
         If File.Exists(ArchivoLog) Then File.Delete(ArchivoLog)
     End Sub
 
+    'Archivos que quedan abiertos tras repetir una llamada: cada conexion sin cerrar deja uno
+    Protected Function ArchivosQueQuedanAbiertos(llamada As Action) As Integer
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Dim antes As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
+        For i As Integer = 1 To 20
+            llamada()
+        Next
+        Return Directory.GetFileSystemEntries("/proc/self/fd").Length - antes
+    End Function
+
     Protected ReadOnly Property ArchivoLog As String
         Get
             Return Path.Combine(Application.StartupPath, "logs", "commander.log")

@@ -148,6 +148,12 @@ Public Class ConexionLocalTests
         local.GuardarImpresora("HP")
         local.GuardarImpresora("Epson")
         Assert.Equal("Epson", local.CargarImpresora())
+
+        local.GuardarImpresoras(New List(Of ConfigImpresora))
+        local.GuardarImpresoras(New List(Of ConfigImpresora) From {New ConfigImpresora With {.IDConfig = 10, .Empresa = "E4", .TipoImpresion = "Laser"}})
+        Recargar(AgenciaCentral(7, "Centro"))
+        Assert.Equal("E4", local.CargarImpresoras(10).Single().Empresa)
+        Assert.Equal("Epson", local.CargarImpresora())
     End Sub
 
     'Job 25
@@ -157,6 +163,7 @@ Public Class ConexionLocalTests
         Assert.Equal(4, local.AgregarTipoSistema(New TipoSistema With {.ID = 4, .Nombre = "O'Brien", .IdIni = 2}))
         Assert.Equal(5, local.NuevoID("TiposSistema"))
         Assert.Equal("O'Brien", local.CargarTiposSistema().Single().Nombre)
+        Assert.True(ArchivosQueQuedanAbiertos(Sub() local.NuevoID("TiposSistema")) < 5)
     End Sub
 
     <Fact>

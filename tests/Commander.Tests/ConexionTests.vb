@@ -61,6 +61,7 @@ Public Class ConexionTests
         Assert.Equal(0, c.GetErrNumber)
         Assert.True(c.TestConexion(New ConexionBaseDatos With {.tipoConexion = TiposConexion.Acces}))
         Assert.Equal("Conectado a Access", c.GetTipoConexionString)
+        Assert.True(ArchivosQueQuedanAbiertos(Sub() c.NuevoID("sectores")) < 5)
     End Sub
 
     <Fact>
@@ -167,6 +168,8 @@ Public Class ConexionTests
         Assert.Equal({"Ventas", "Caja"}, areas.Select(Function(a) a.Nombre))
         Assert.Equal({2, 1}, areas.Select(Function(a) a.id))
         Assert.All(areas, Sub(a) Assert.Equal(1, a.habilitado))
+        c.ForzarError()
+        Assert.Empty(c.CargarListadoAreas())
     End Sub
 
     'Job 7
@@ -192,6 +195,13 @@ Public Class ConexionTests
 
         Assert.True(c.borrar_permiso_nivel(cajero.id))
         Assert.Empty(c.CargarNiveles()(1).permisos)
+
+        Dim bd As New ADODB.Connection With {.ConnectionString = "provider=microsoft.ace.oledb.12.0;data source=" & Path.Combine(Application.StartupPath, "bd/commander.accdb")}
+        bd.Open()
+        Call New ADODB.Recordset().Open("Drop table permisos", bd)
+        Assert.False(c.GuardarNivel(New nivel With {.nombre = "Sin permisos", .permisos = New List(Of Permiso) From {CType(1, Permiso)}}))
+        c.ForzarError()
+        Assert.False(c.borrar_permiso_nivel(cajero.id))
     End Sub
 
     'Job 8
@@ -352,6 +362,8 @@ Public Class ConexionTests
         Dim impresoras As List(Of ConfigImpresora) = c.CargarImpresoras(3)
         Assert.Equal({"3", "E3", "Tinta"}, {impresoras.Single().IDConfig.ToString(), impresoras(0).Empresa, impresoras(0).TipoImpresion})
         Assert.Single(c.CargarImpresoras(4))
+        c.GuardarImpresoras(New List(Of ConfigImpresora))
+        Assert.Single(c.CargarImpresoras(3))
     End Sub
 
     'Job 18
