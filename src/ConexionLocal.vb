@@ -1439,9 +1439,8 @@ Err:
             Exit Sub
         End If
 
-        ' Only rows
-        ' whose Sistema equals the first item's IDConfig are deleted, and then every item is
-        ' inserted. Items with another IDConfig therefore add to whatever rows already exist for
+        ' Only rows whose Sistema equals the first item's IDConfig are deleted, and then every item
+        ' is inserted. Items with another IDConfig therefore add to whatever rows already exist for
         ' that system.
         Dim impActual As ConfigImpresora = Impresoras.Item(0)
         Dim sistemaSel As Integer = impActual.IDConfig
