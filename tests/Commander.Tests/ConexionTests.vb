@@ -199,6 +199,7 @@ Public Class ConexionTests
         Dim bd As New ADODB.Connection With {.ConnectionString = "provider=microsoft.ace.oledb.12.0;data source=" & Path.Combine(Application.StartupPath, "bd/commander.accdb")}
         bd.Open()
         Call New ADODB.Recordset().Open("Drop table permisos", bd)
+        bd.Close()
         Assert.False(c.GuardarNivel(New nivel With {.nombre = "Sin permisos", .permisos = New List(Of Permiso) From {CType(1, Permiso)}}))
         c.ForzarError()
         Assert.False(c.borrar_permiso_nivel(cajero.id))
