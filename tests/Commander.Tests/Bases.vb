@@ -18,10 +18,13 @@ Public MustInherit Class ConBasesNuevas
         GC.Collect()
         GC.WaitForPendingFinalizers()
         Dim antes As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
+        Dim mayor As Integer = 0
+        'La recoleccion puede cerrar las conexiones sueltas en medio de la serie: cuenta el mayor
         For i As Integer = 1 To 20
             llamada()
+            mayor = Math.Max(mayor, Directory.GetFileSystemEntries("/proc/self/fd").Length - antes)
         Next
-        Return Directory.GetFileSystemEntries("/proc/self/fd").Length - antes
+        Return mayor
     End Function
 
     Protected ReadOnly Property ArchivoLog As String
