@@ -37,7 +37,6 @@ Public Class ConexionLocalTests
             New List(Of TipoSistema) From {New TipoSistema With {.ID = 3, .Nombre = "Gestion", .IdIni = 7}})
     End Sub
 
-    'Job 21
     <Fact>
     Public Sub Recargar_GuardaTodoYSeLeeDeVuelta()
         Recargar(AgenciaCentral(7, "Centro"))
@@ -92,7 +91,6 @@ Public Class ConexionLocalTests
         Assert.Empty(local.CargarTiposSistema())
     End Sub
 
-    'Job 22
     <Fact>
     Public Sub GuardarDatosInternos_SoloReemplazaLaAgencia()
         Recargar(AgenciaCentral(7, "Centro"))
@@ -110,7 +108,6 @@ Public Class ConexionLocalTests
         Assert.Equal(0, local.CargarConexionBaseDatos().tipoConexion)
     End Sub
 
-    'Job 23
     <Fact>
     Public Sub ConexionDeLaBaseCentral_SeGuardaYCargaEncriptada()
         Dim central As New Conexion
@@ -133,7 +130,6 @@ Public Class ConexionLocalTests
         Assert.Equal("clave", otra.DesencriptarDatos(otra.LeerDatosConexion).Pass)
     End Sub
 
-    'Job 24
     <Fact>
     Public Sub Impresoras_DeUnSistemaYPorDefecto()
         local.GuardarImpresoras(New List(Of ConfigImpresora) From {
@@ -156,7 +152,6 @@ Public Class ConexionLocalTests
         Assert.Equal("Epson", local.CargarImpresora())
     End Sub
 
-    'Job 25
     <Fact>
     Public Sub TipoSistemaYNuevoID()
         Assert.Equal(1, local.NuevoID("TiposSistema"))

@@ -16,7 +16,6 @@ Public Class ConexionTests
         Return c.Login(New DatosLogin With {.usr = nombre, .pass = pass})
     End Function
 
-    'Job 1
     <Fact>
     Public Sub DatosDeConexion_SeEncriptanAlGuardarYSeDesencriptan()
         Dim tipeados As New ConexionBaseDatos With {.tipoConexion = TiposConexion.SqlExpress, .IP = "servidor", .Puerto = 1433,
@@ -54,7 +53,6 @@ Public Class ConexionTests
         Assert.False(c.DesencriptarDatos(access).Encriptada)
     End Sub
 
-    'Job 2
     <Fact>
     Public Sub Conectar_AlArchivoAccess()
         Assert.True(c.Conectar())
@@ -99,7 +97,6 @@ Public Class ConexionTests
         Assert.DoesNotContain("secret", log)
     End Sub
 
-    'Job 3
     <Fact>
     Public Sub NuevoID_EsElMayorMasUno()
         Assert.Equal(1, c.NuevoID("sectores"))
@@ -109,7 +106,6 @@ Public Class ConexionTests
         Assert.Equal(1, c.NuevoID("TablaQueNoExiste"))
     End Sub
 
-    'Job 4
     <Fact>
     Public Sub Login_DistingueCadaCaso()
         Assert.Equal(-2, Entrar("ana", "1234").id)
@@ -128,7 +124,6 @@ Public Class ConexionTests
         Assert.Equal(2, entro.Sector)
     End Sub
 
-    'Job 5
     <Fact>
     Public Sub Usuarios_AltaEdicionYClaves()
         Assert.True(c.GuardarNuevoUsuario(Usuario("ana", "1")))
@@ -159,7 +154,6 @@ Public Class ConexionTests
         Assert.Equal(ana.id, Entrar("ana", "cambiada").id)
     End Sub
 
-    'Job 6
     <Fact>
     Public Sub Areas_SeAgreganYListan()
         Assert.True(c.GuardarSector("Caja"))
@@ -172,7 +166,6 @@ Public Class ConexionTests
         Assert.Empty(c.CargarListadoAreas())
     End Sub
 
-    'Job 7
     <Fact>
     Public Sub Niveles_GuardanYCarganSusPermisos()
         Dim operador As New nivel With {.nombre = "Operador", .Tipousuario = 2, .habilitado = 1,
@@ -205,7 +198,6 @@ Public Class ConexionTests
         Assert.False(c.borrar_permiso_nivel(cajero.id))
     End Sub
 
-    'Job 8
     <Fact>
     Public Sub PaginasWeb_SeAgreganEditanYListan()
         c.AgregarPaginaWeb(New PaginaWeb With {.Nombre = "Inicio", .Web = "http://inicio"})
@@ -216,7 +208,6 @@ Public Class ConexionTests
         Assert.Equal("http://portal", paginas(0).Web)
     End Sub
 
-    'Job 9
     <Fact>
     Public Sub PaginasDescarga_SeAgreganEditanYListan()
         c.AgregarPaginaDescarga(New PaginaDescarga With {.Nombre = "Ventas", .Web = 1, .FolioDescarga = "/ventas"})
@@ -228,7 +219,6 @@ Public Class ConexionTests
         Assert.Equal("/dep", descargas(1).FolioDescarga)
     End Sub
 
-    'Job 10
     <Fact>
     Public Sub Paths_SeAgreganYListanPorPath()
         Assert.Equal(0, c.AgregarPath(New PathSistema With {.Tipo = 2, .Nombre = "C:\ventas", .ArchivoExe = "ventas.exe", .ArchivoIni = "ventas.ini"}))
@@ -240,7 +230,6 @@ Public Class ConexionTests
         Assert.Equal("ventas.ini", paths(0).ArchivoIni)
     End Sub
 
-    'Job 11
     <Fact>
     Public Sub TiposSistema_SeAgreganEditanYListan()
         Assert.Equal(1, c.AgregarTipoSistema(New TipoSistema With {.Nombre = "Gestion", .IdIni = 4}))
@@ -251,7 +240,6 @@ Public Class ConexionTests
         Assert.Equal(6, tipos(1).IdIni)
     End Sub
 
-    'Job 12
     <Fact>
     Public Sub ODBCs_SeGuardanEditanYListan()
         Assert.True(c.GuardarNuevoODBC(New ODBCConexion With {.Nombre = "Ventas", .BASEDefecto = "ventas", .IPDns = "srv1", .Puerto = 1433, .Usuario = "u1", .ping = 1, .Habilitada = 1}))
@@ -263,7 +251,6 @@ Public Class ConexionTests
         Assert.Equal({1500, 1, 0}, {odbcs(1).Puerto, odbcs(1).ping, odbcs(1).Habilitada})
     End Sub
 
-    'Job 13
     <Fact>
     Public Sub Sistemas_GuardanColorYOrden()
         Dim ventas As New Sistema With {.Nombre = "Ventas", .EmpresaPath = "C:\emp", .CBODBC1 = 1, .CBODBC2 = 2, .TipoSistema = 3,
@@ -286,7 +273,6 @@ Public Class ConexionTests
         Assert.Equal(99, c.CargarSistemas()(0).ColorBoton.G)
     End Sub
 
-    'Job 14
     <Fact>
     Public Sub Agencias_ConSusDatosYProgreso()
         Dim progreso As New List(Of Integer)
@@ -317,7 +303,6 @@ Public Class ConexionTests
         c.AgregarSistema(New Sistema With {.Nombre = "Stock", .Orden_Carga = 1})
     End Sub
 
-    'Job 15
     <Fact>
     Public Sub SistemasDeAgencia_NoSeRepiten()
         SistemasCentrales()
@@ -330,7 +315,6 @@ Public Class ConexionTests
         Assert.Empty(c.CargarSistemasAgencia(New Agencia With {.id = 6}))
     End Sub
 
-    'Job 16
     <Fact>
     Public Sub EquiposDeAgencia_YSusSistemas()
         Dim agencia As New Agencia With {.id = 5}
@@ -351,7 +335,6 @@ Public Class ConexionTests
         Assert.Empty(c.CargarSistemasEquipoAgencia(agencia, equipos(1)))
     End Sub
 
-    'Job 17
     <Fact>
     Public Sub Impresoras_SeReemplazanPorSistema()
         c.GuardarImpresoras(New List(Of ConfigImpresora) From {
@@ -367,7 +350,6 @@ Public Class ConexionTests
         Assert.Single(c.CargarImpresoras(3))
     End Sub
 
-    'Job 18
     <Fact>
     Public Sub VersionesDelInstalador()
         c.SetInstallerVersion(New ArchivStructures.Versiones With {.MinVersion = "1.0", .VersionActual = "1.2", .InstallerVersion = "3.1",
@@ -377,7 +359,6 @@ Public Class ConexionTests
                      {v.MinVersion, v.VersionActual, v.InstallerVersion, v.WebCommanderPath, v.WebInstallerPath})
     End Sub
 
-    'Job 19
     <Fact>
     Public Sub ImportarDelCommanderViejo()
         SistemasCentrales()
@@ -410,7 +391,6 @@ Public Class ConexionTests
         Assert.Equal("999", c.CargarAgencia(40).Datos.Telefono)
     End Sub
 
-    'Job 20
     <Fact>
     Public Sub RelacionesEntreSistemasViejosYNuevos()
         Assert.Empty(c.LeerRelacionesCommander())
