@@ -153,7 +153,6 @@ Public Class Conexion
     'Funciones Comunes
 
     Public Sub SetLoggingPath()
-        Dim path As String = Application.StartupPath
         Try
             MkDir(Application.StartupPath & "\logs")
         Catch ex As Exception
@@ -239,7 +238,7 @@ Public Class Conexion
         End If
 
 ConnError:     'Error handler 
-33322:  ErrDefinicion = "No se conecto por: ErrorForzado"
+        ErrDefinicion = "No se conecto por: ErrorForzado"
         ErrNumber = 1
         Return False
     End Function
@@ -358,7 +357,7 @@ Salir:
         End If
 
 ConnError:     'Error handler 
-33322:  ErrDefinicion = "No se conecto por: ErrorForzado"
+        ErrDefinicion = "No se conecto por: ErrorForzado"
         ErrNumber = 1
         Return False
     End Function

@@ -22,7 +22,6 @@ Public Class ConexionLocal
     Private NombreModulo As String = "Conexion_local"
 
     Public Sub SetLoggingPath()
-        Dim k As String = Application.StartupPath
         Try
             ' MkDir throws when the folder already exists, so the error is ignored and the
             ' Directory.Exists check decides the path. If the folder cannot be created, logs go to
@@ -134,7 +133,6 @@ err:
         ' While ForzarError is in effect, every operation behaves as if the database were
         ' unreachable. ErrDefinicion keeps the reason.
         If _ErrorForzado = True Then
-            Dim ex As Int32 = 33222
             ErrDefinicion = "No se conecto por: Error Forzado"
             Return False
         End If
@@ -1474,7 +1472,6 @@ Err:
 
         objrs.Open(sqlcomando, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
-        Dim final As New List(Of AgenStructures.ConfigImpresora)
         If objrs.EOF Then
             objrs.Close()
             Return ""
