@@ -118,7 +118,7 @@ Public Class Conexion
     Public WriteOnly Property ConexionPuerto As Integer
         Set(value As Integer)
             Try
-                DataConexionSQL.Puerto = CType(value, String)
+                DataConexionSQL.Puerto = value
             Catch ex As Exception
                 DataConexionSQL.Puerto = 1433
             End Try
@@ -183,13 +183,11 @@ Public Class Conexion
             Catch ex As Exception
                 'Error handler 
                 ErrNumber = 1
-                ErrDefinicion = ""
                 ErrDefinicion = "No se conecto por: " & ex.Message
                 Return False
             End Try
         Else
             Dim ConexionString As String = ""
-            Dim ConexionError As Exception
             Dim DataLoggable As List(Of ConexionStringParts)
             Try
                 objrs = New Recordset
@@ -197,8 +195,6 @@ Public Class Conexion
 
                 Dim dConex As ConexStructure.ConexionBaseDatos = DesencriptarDatos(DataConexionSQL)
 
-
-                ConexionString = ""
                 ConexionString = "Provider=MSOLEDBSQL;"
                 ConexionString += "Data Source=" & dConex.IP & "," & dConex.Puerto
                 ConexionString += ";"
@@ -223,13 +219,12 @@ Public Class Conexion
 
             Catch ex As Exception
                 'Para todos los errores posibles
-                ConexionError = ex
-                ErrDefinicion = "No se conecto por: " & ConexionError.Message
+                ErrDefinicion = "No se conecto por: " & ex.Message
 
                 ErrNumber = 1
                 DataLoggable = ReturnConexionParts(ConexionString)
 
-                Logging.AddLog(LoggingInfo.TiposLOG.ERR, "Error de conexion con la base de datos: " & ConexionError.Message, 0, "Conexion String: " & ArmarConexionStringPrivada(DataLoggable), NombreModulo)
+                Logging.AddLog(LoggingInfo.TiposLOG.ERR, "Error de conexion con la base de datos: " & ex.Message, 0, "Conexion String: " & ArmarConexionStringPrivada(DataLoggable), NombreModulo)
 
 
                 Return False
@@ -272,8 +267,7 @@ ConnError:     'Error handler
     End Function
 
     Private Function ReturnConexionParts(commandString As String) As List(Of ConexionStringParts)
-        Dim Datos = Split(commandString, ";")
-        Dim values() As String = Datos
+        Dim values() As String = Split(commandString, ";")
         Dim count As Integer = values.Count
         Dim result As New List(Of ConexionStringParts)
         Dim TempValue As ConexionStringParts
@@ -306,13 +300,11 @@ Salir:
             Catch ex As Exception
                 'Error handler 
                 ErrNumber = 1
-                ErrDefinicion = ""
                 ErrDefinicion = "No se conecto por: " & ex.Message
                 Return False
             End Try
         Else
             Dim ConexionString As String = ""
-            Dim ConexionError As Exception
             Dim DataLoggable As List(Of ConexionStringParts)
             Try
                 objrs = New Recordset
@@ -342,13 +334,12 @@ Salir:
 
             Catch ex As Exception
                 'Para todos los errores posibles
-                ConexionError = ex
-                ErrDefinicion = "No se conecto por: " & ConexionError.Message
+                ErrDefinicion = "No se conecto por: " & ex.Message
 
                 ErrNumber = 1
                 DataLoggable = ReturnConexionParts(ConexionString)
 
-                Logging.AddLog(LoggingInfo.TiposLOG.ERR, "Error de conexion con la base de datos: " & ConexionError.Message, 0, "Conexion String: " & ArmarConexionStringPrivada(DataLoggable), NombreModulo)
+                Logging.AddLog(LoggingInfo.TiposLOG.ERR, "Error de conexion con la base de datos: " & ex.Message, 0, "Conexion String: " & ArmarConexionStringPrivada(DataLoggable), NombreModulo)
 
 
                 Return False
@@ -1061,10 +1052,7 @@ ConnError:     'Error handler
 
     Public Function AgregarDatosAgencia(ByVal ID As Integer, ByVal Datos As AgenStructures.DatosAgencia, ByVal nueva As Boolean) As Boolean
         If nueva Then
-            Dim ID2 As Integer 'ID para insertar en la base
-            ID2 = ID
-
-            strsql = "Insert into AgenciasDatos (ID, Telefono, Celular, Encargado, Direccion, Localidad, CP, Provincia, Correo) Values (" & ID2 & ", '" & TextoSql(Datos.Telefono) & "', '" & TextoSql(Datos.Celular) & "', '" & TextoSql(Datos.Encargado) & "', '" & TextoSql(Datos.Direccion) & "', '" & TextoSql(Datos.Localidad) & "', '" & TextoSql(Datos.CP) & "', '" & TextoSql(Datos.Provincia) & "', '" & TextoSql(Datos.Correo) & "');"
+            strsql = "Insert into AgenciasDatos (ID, Telefono, Celular, Encargado, Direccion, Localidad, CP, Provincia, Correo) Values (" & ID & ", '" & TextoSql(Datos.Telefono) & "', '" & TextoSql(Datos.Celular) & "', '" & TextoSql(Datos.Encargado) & "', '" & TextoSql(Datos.Direccion) & "', '" & TextoSql(Datos.Localidad) & "', '" & TextoSql(Datos.CP) & "', '" & TextoSql(Datos.Provincia) & "', '" & TextoSql(Datos.Correo) & "');"
 
             If Not Conectar() Then Return False
             objrs.Open(strsql, ConexionAdo)

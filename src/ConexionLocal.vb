@@ -96,21 +96,19 @@ Public Class ConexionLocal
     End Structure
     Private Function ReturnConexionParts(ByVal commandString As String) As List(Of ConexionStringParts)
         Dim MyRes As Object
-        MyRes = Split(commandString, ";")
-        Dim allth = CType(MyRes, String())
+        Dim values() As String = Split(commandString, ";")
 
-        Dim leng As Integer = allth.Count
+        Dim leng As Integer = values.Count
         Dim final As New List(Of ConexionStringParts)
         Dim temp As ConexionStringParts
-        Const j As Integer = 0
         Dim i As Integer
         On Error GoTo err
         ' The loop has no exit of its own for a segment without "=". The trailing empty segment
         ' after the last ";" makes MyRes(1) fail, and the handler returns the parts read so far.
         ' For "a=1;b=2;" that gives two parts. A value that itself contains "=" keeps only the
         ' text up to that second "=".
-        For i = j To leng - 1
-            MyRes = Split(allth(i), "=")
+        For i = 0 To leng - 1
+            MyRes = Split(values(i), "=")
             temp.Comando = LCase(MyRes(0))
             temp.Resultado = MyRes(1)
 
@@ -1022,7 +1020,7 @@ err:
         conectData.NombreBase = objrs.Fields(2).Value.ToString()
         conectData.Usuario = objrs.Fields(3).Value.ToString()
         conectData.Pass = objrs.Fields(4).Value.ToString()
-        conectData.tipoConexion = Int(CInt(objrs.Fields(5).Value.ToString()))
+        conectData.tipoConexion = CInt(objrs.Fields(5).Value.ToString())
         conectData.ConexEncrip = DescriptResult(objrs.Fields(6).Value.ToString())
         ' Encriptada and Activa are set True for every row read, regardless of the stored content.
         conectData.Encriptada = True
