@@ -543,9 +543,9 @@ ConnError:     'Error handler
         For Each permiso In Nivel.permisos
             Try
                 Conectar()
-                Dim electo As Integer = Int(permiso)
+                Dim tipoPermiso As Integer = Int(permiso)
 
-                strs = "Insert into permisos (id, idnivel, tipo_permiso) values (" & idP & ", " & idn & ", " & electo & ")"
+                strs = "Insert into permisos (id, idnivel, tipo_permiso) values (" & idP & ", " & idn & ", " & tipoPermiso & ")"
 
                 idP += 1
                 objrs.Open(strs, ConexionAdo)

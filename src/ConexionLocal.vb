@@ -229,15 +229,15 @@ err:
 
         If nuevo = True Then
             Dim id As Integer = NuevoID("Paginas")
-            Dim sqlCOmando As String = ""
+            Dim sqlcomando As String = ""
             ' The row is written with pagina.ID, so callers must supply IDs that are distinct
             ' within Paginas.
-            sqlCOmando = "Insert into Paginas(ID, Nombre, Web) values (" & pagina.ID & ", '" & SqlTexto(pagina.Nombre) & "',  '" & SqlTexto(pagina.Web) & "');"
+            sqlcomando = "Insert into Paginas(ID, Nombre, Web) values (" & pagina.ID & ", '" & SqlTexto(pagina.Nombre) & "',  '" & SqlTexto(pagina.Web) & "');"
 
             If Not conectar() Then
                 Return False
             End If
-            objrs.Open(sqlCOmando, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+            objrs.Open(sqlcomando, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
             Return True
         Else
             Dim sqlcomando As String = ""
@@ -286,8 +286,8 @@ err:
     Private Function GuardarNuevoODBC(ByVal DataODBC As ConexStructure.ODBCConexion, ByVal nuevo As Boolean) As Boolean
 
         If nuevo = True Then
-            Dim bd As String = ""
-            bd = "Insert into ODBC(ID, Nombre, Base, IPDns, Puerto, Usuario, Ping, Habilitado) values (" & _
+            Dim sqlcomando As String = ""
+            sqlcomando = "Insert into ODBC(ID, Nombre, Base, IPDns, Puerto, Usuario, Ping, Habilitado) values (" & _
                  DataODBC.ID & ", '" & SqlTexto(DataODBC.Nombre) & "',  '" & SqlTexto(DataODBC.BASEDefecto) & "', '" & SqlTexto(DataODBC.IPDns) & _
                  "', " & DataODBC.Puerto & ", '" & SqlTexto(DataODBC.Usuario) & "', " & _
                 DataODBC.ping & ", " & DataODBC.Habilitada & ");"
@@ -296,7 +296,7 @@ err:
                 Return False
             End If
 
-            objrs.Open(bd, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+            objrs.Open(sqlcomando, Conexion, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
             Return True
         Else

@@ -115,7 +115,7 @@ Public Class Recordset
 
     Public ReadOnly Property EOF As Boolean
         Get
-            Return posicion >= Abiertas().Count
+            Return posicion >= FilasAbiertas().Count
         End Get
     End Property
 
@@ -127,21 +127,21 @@ Public Class Recordset
     End Property
 
     Public Sub MoveFirst()
-        Abiertas()
+        FilasAbiertas()
         posicion = 0
     End Sub
 
     Public Sub MoveNext()
-        Abiertas()
+        FilasAbiertas()
         posicion += 1
     End Sub
 
     Public Sub Close()
-        Abiertas()
+        FilasAbiertas()
         filas = Nothing
     End Sub
 
-    Private Function Abiertas() As List(Of Object())
+    Private Function FilasAbiertas() As List(Of Object())
         If filas Is Nothing Then Throw New InvalidOperationException("El recordset esta cerrado")
         Return filas
     End Function
