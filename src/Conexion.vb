@@ -623,7 +623,6 @@ ConnError:     'Error handler
             Else
                 objrs.MoveFirst()
                 While objrs.EOF = False
-                    PermisoSeleccionado = Nothing
                     PermisoSeleccionado = Int((objrs.Fields(1).Value()).ToString)
                     ListadoPermisos.Add(PermisoSeleccionado)
                     objrs.MoveNext()
